@@ -12,7 +12,6 @@ Module modJudgeCode
         Dim byt() As Byte
         Dim idx As Long
         Dim lngCnt As Long
-        Dim lngNul As Long
         Dim blnEvenNul As Boolean
         Dim blnHigh As Boolean
 
@@ -20,19 +19,18 @@ Module modJudgeCode
         If UBound(bytCode) >= 1 AndAlso bytCode(0) = &HFF AndAlso bytCode(1) = &HFE Then Return "UNICODE"
         If UBound(bytCode) >= 2 AndAlso bytCode(0) = &HEF AndAlso bytCode(1) = &HBB AndAlso bytCode(2) = &HBF Then Return "UTF8"
 
-        ' NUL bytes. byt keeps the data without them.
+        ' NUL bytes. byt keeps the data without them, so it is shorter when there are any.
         ReDim byt(UBound(bytCode))
         lngCnt = -1
         For idx = LBound(bytCode) To UBound(bytCode)
             If bytCode(idx) = 0 Then
-                lngNul = lngNul + 1
                 If idx Mod 2 = 0 Then blnEvenNul = True
             Else
                 lngCnt = lngCnt + 1
                 byt(lngCnt) = bytCode(idx)
             End If
         Next
-        If lngNul > 0 Then
+        If lngCnt < UBound(bytCode) Then
             ' UTF-16 little-endian: the high byte of ASCII characters is 00, at odd indexes only.
             If (UBound(bytCode) + 1) Mod 2 = 0 And Not blnEvenNul Then Return "UNICODE"
             If Not blnBin Then Return "BINARY"
