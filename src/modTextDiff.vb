@@ -314,9 +314,10 @@ Module modTextDiff
                         End If
                     End If
                 Else
-                    ' Until the first mismatch, an equal pair is taken at once without the
-                    ' run-length test. The seeded past-the-end pair is discarded here.
+                    ' The first pair, if equal, is taken at once without the run-length test.
+                    ' The seeded past-the-end pair is discarded here.
                     rtn = New Collection
+                    candf = True
                     ' Points 00:
                     If fdata0(i0) = fdata1(i1) Then
                         fitdata(0) = i0
@@ -324,7 +325,6 @@ Module modTextDiff
                         rtn.Add(fitdata.Clone())
                         Exit For
                     End If
-                    candf = True
                 End If
 
             Next

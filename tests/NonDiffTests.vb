@@ -29,6 +29,12 @@ Public Class NonDiffTests
                       "DEL|2|b||",
                       "|3|c|2|c",
                       "ADD|||3|d"}, Rows(tbl))
+        ' With two candidates a pass, the equal first lines stay the nearest anchor.
+        tbl = nd.NonDiff("a" & vbLf & "b" & vbLf & "a", "a" & vbLf & "c" & vbLf & "a", p3:=2)
+        Assert.Equal({"TYPE|NO.|file0PATH|NO.|file1PATH",
+                      "|1|a|1|a",
+                      "UPD|2|b|2|c",
+                      "|3|a|3|a"}, Rows(tbl))
     End Sub
 
     <Fact>
