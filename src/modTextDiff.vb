@@ -244,7 +244,6 @@ Module modTextDiff
 
         ReDim Preserve rtn(4, rtnoffset)
 
-        ReDim TextDiff(0, 0)
         TextDiff = rtn
 
     End Function
@@ -273,16 +272,14 @@ Module modTextDiff
         candfinish = False
         offset = 0
 
-        '1
         For i0 = sumi0 + 1 To UBound(fdata0)
             System.Windows.Forms.Application.DoEvents()
 
             For i1 = sumi1 + 1 To UBound(fdata1)
 
                 If candf Then
-                    ' Points 11: p1, p2
-                    If fdata0(i0 + 0) = fdata1(i1 + 0) Then
-                        w = fdata0(i0 + 0)
+                    If fdata0(i0) = fdata1(i1) Then
+                        w = fdata0(i0)
                         fitfinish = False
                         candfinish = True
                         ' A candidate needs p1 consecutive equal lines whose joined text reaches
@@ -318,7 +315,6 @@ Module modTextDiff
                     ' The seeded past-the-end pair is discarded here.
                     rtn = New Collection
                     candf = True
-                    ' Points 00:
                     If fdata0(i0) = fdata1(i1) Then
                         fitdata(0) = i0
                         fitdata(1) = i1
@@ -334,7 +330,6 @@ Module modTextDiff
 
         Next
         offset = rtn.Count
-        '''2
         If candf And candfinish Then
             ' This mirror pass scans right lines first, favouring the earliest right position, and
             ' here reaching the end of the right text qualifies. It is skipped when pass 1 found
@@ -343,8 +338,8 @@ Module modTextDiff
                 System.Windows.Forms.Application.DoEvents()
 
                 For i0 = sumi0 + 1 To UBound(fdata0)
-                    If fdata0(i0 + 0) = fdata1(i1 + 0) Then
-                        w = fdata0(i0 + 0)
+                    If fdata0(i0) = fdata1(i1) Then
+                        w = fdata0(i0)
                         fitfinish = False
                         For i2 = 1 To 99
                             If (i2 >= p1 And Len(w) >= p2) Or i1 + i2 > UBound(fdata1) Then
@@ -409,7 +404,6 @@ Module modTextDiff
         For i0 = sumi0 + 1 To fit0 - 1
             System.Windows.Forms.Application.DoEvents()
 
-            '1
             m_flg = True
             ' With p1 <= 1 and p2 <= 0, no pairing is tried.
             If p1 > 1 Or p2 > 0 Then
@@ -442,7 +436,6 @@ Module modTextDiff
             End If
 
             If m_flg Then
-                '2
                 offset = offset + 1
                 rtn(1, offset) = i0
                 rtn(2, offset) = fdisp0(i0)
