@@ -109,7 +109,7 @@ Public Class NonDiffClass
             End If
         Next i
         If lngCnt >= 0 Then
-            ReDim Preserve bytRtn(CInt(lngCnt))
+            ReDim Preserve bytRtn(lngCnt)
         Else
             ' The data consisted only of the BOM, so an empty array is returned.
             ReDim bytRtn(-1)

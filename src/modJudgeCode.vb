@@ -35,7 +35,7 @@ Module modJudgeCode
             If (UBound(bytCode) + 1) Mod 2 = 0 And Not blnEvenNul Then Return "UNICODE"
             If Not blnBin Then Return "BINARY"
         End If
-        ReDim Preserve byt(CInt(lngCnt))
+        ReDim Preserve byt(lngCnt)
 
         For idx = 0 To UBound(byt)
             If byt(idx) >= &H80 Then
